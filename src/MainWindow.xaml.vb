@@ -18,38 +18,6 @@ Public Class MainWindow
     Private m_Transparent As Boolean = False
     Private Const APIKey As String = "YOUR_TMDB_API_KEY"
 
-    Friend WithEvents dpTop As DockPanel
-    Friend WithEvents imgIconTop As Image
-    Friend WithEvents txbTitleTop As TextBlock
-    Friend WithEvents imgClose As Image
-    Friend WithEvents imgMinimize As Image
-    Friend WithEvents txbFillerTop As TextBlock
-    Friend WithEvents mnuExit As MenuItem
-    Friend WithEvents mnuTransparent As MenuItem
-    Friend WithEvents mnuSettings As MenuItem
-    Friend WithEvents mnuAutoCheck As MenuItem
-    Friend WithEvents mnuTopmost As MenuItem
-    Friend WithEvents mnuHelp As MenuItem
-    Friend WithEvents mnuAbout As MenuItem
-    Friend WithEvents mnuSeason As MenuItem
-    Friend WithEvents cboSeason As ComboBox
-    Friend WithEvents txtEpMode As TextBlock
-    Friend WithEvents brdsignal As Border
-    Friend WithEvents pbarBackground As ProgressBar
-    Friend WithEvents tcMain As TabControl
-    Friend WithEvents tabSearch As TabItem
-    Friend WithEvents ucSearch As Global.TmdbTvShowCheck.ucSearch
-    Friend WithEvents tabSeasons As TabItem
-    Friend WithEvents ucSeasons As Global.TmdbTvShowCheck.ucSeasons
-    Friend WithEvents tabEpisodes As TabItem
-    Friend WithEvents ucEpisodes As Global.TmdbTvShowCheck.ucEpisodes
-    Friend WithEvents tabCast As TabItem
-    Friend WithEvents ucCast As Global.TmdbTvShowCheck.ucCast
-    Friend WithEvents tabCrew As TabItem
-    Friend WithEvents ucCrew As Global.TmdbTvShowCheck.ucCrew
-    Friend WithEvents tabInfo As TabItem
-    Friend WithEvents ucInfo As Global.TmdbTvShowCheck.ucInfo
-
     Private Sub ActiveChanged(ByVal IsActive As Boolean)
         SetTransparency()
     End Sub
