@@ -142,7 +142,7 @@ Public Class ucEpisodes
         txbEpisodes.Text = m_sb.ToString
 
         ' Generate Cast/Crew list
-        clsCommon.ListMultiCastCrew(ShowId, SeasonNumber, NumSeasons, ShowName)
+        If Not clsSettings.EpisodeMode Then clsCommon.ListMultiCastCrew(ShowId, SeasonNumber, NumSeasons, ShowName)
 
 
     End Sub
