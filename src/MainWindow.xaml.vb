@@ -250,6 +250,8 @@ Public Class MainWindow
 
     Private Sub tcMain_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles tcMain.SelectionChanged
         Try
+            ' Selection changes of the lists inside the tabs bubble up to here too.
+            If e.OriginalSource IsNot tcMain Then Exit Sub
             Select Case tcMain.SelectedIndex
                 Case 0
                     ucSearch.SetMyFocus()
