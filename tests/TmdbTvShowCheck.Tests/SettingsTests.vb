@@ -4,19 +4,17 @@ Imports Xunit
 Public Class SettingsTests
     Private Const RegKey As String = "Software\Contoso Tools\TmdbTvCheck"
 
+    Private Shared Function Current() As Object()
+        Return {clsSettings.DateFormat, clsSettings.IncludeOverview, clsSettings.BoldTitle, clsSettings.OpacitySelected,
+                clsSettings.OpacityUnselected, clsSettings.ShowNonContributable, clsSettings.LineBreaks,
+                clsSettings.SingleSeasonFormat, clsSettings.MultiSeasonFormat}
+    End Function
+
     <Fact>
     Public Sub FirstRunGivesDefaultsAndSavedValuesComeBack()
         Registry.CurrentUser.DeleteSubKeyTree(RegKey, False)
         clsSettings.LoadFromRegistry()
-        Assert.Equal("d", clsSettings.DateFormat)
-        Assert.True(clsSettings.IncludeOverview)
-        Assert.True(clsSettings.BoldTitle)
-        Assert.Equal(0.8F, clsSettings.OpacitySelected)
-        Assert.Equal(0.6F, clsSettings.OpacityUnselected)
-        Assert.False(clsSettings.ShowNonContributable)
-        Assert.False(clsSettings.LineBreaks)
-        Assert.Equal("Episode {0}.", clsSettings.SingleSeasonFormat)
-        Assert.Equal("Season {1} Episode {0}.", clsSettings.MultiSeasonFormat)
+        Assert.Equal(New Object() {"d", True, True, 0.8F, 0.6F, False, False, "Episode {0}.", "Season {1} Episode {0}."}, Current())
 
         clsSettings.DateFormat = "yyyy-MM-dd"
         clsSettings.IncludeOverview = False
@@ -27,21 +25,14 @@ Public Class SettingsTests
         clsSettings.LineBreaks = True
         clsSettings.SingleSeasonFormat = "E{0}"
         clsSettings.MultiSeasonFormat = "S{1}E{0}"
+        Dim saved As Object() = Current()
         clsSettings.SaveToRegistry()
         Assert.Equal(90, Registry.CurrentUser.OpenSubKey(RegKey).GetValue("OpacitySelected"))
 
         clsSettings.DateFormat = Nothing
         clsSettings.OpacitySelected = 0
         clsSettings.LoadFromRegistry()
-        Assert.Equal("yyyy-MM-dd", clsSettings.DateFormat)
-        Assert.False(clsSettings.IncludeOverview)
-        Assert.False(clsSettings.BoldTitle)
-        Assert.Equal(0.9F, clsSettings.OpacitySelected)
-        Assert.Equal(0.3F, clsSettings.OpacityUnselected)
-        Assert.True(clsSettings.ShowNonContributable)
-        Assert.True(clsSettings.LineBreaks)
-        Assert.Equal("E{0}", clsSettings.SingleSeasonFormat)
-        Assert.Equal("S{1}E{0}", clsSettings.MultiSeasonFormat)
+        Assert.Equal(saved, Current())
     End Sub
 
 End Class
