@@ -9,7 +9,7 @@ Imports Xunit
 ''' </summary>
 Public Class UpdateTests
 
-    Private Shared Function CheckAgainst(status As String, list As String, name As String, version As String) As String
+    Private Shared Function CheckAgainst(status As String, list As String, version As String) As String
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
         Dim server = Task.Run(
@@ -27,7 +27,7 @@ Public Class UpdateTests
         Dim saved = WebRequest.DefaultWebProxy
         WebRequest.DefaultWebProxy = New WebProxy($"http://127.0.0.1:{CType(listener.LocalEndpoint, IPEndPoint).Port}/")
         Try
-            Return clsUpdate.CheckUpdate(name, version)
+            Return clsUpdate.CheckUpdate("TmdbTvShowCheck", version)
         Finally
             WebRequest.DefaultWebProxy = saved
             server.Wait(5000)
@@ -37,7 +37,7 @@ Public Class UpdateTests
 
     <Fact>
     Public Sub NewerListedVersionIsReturnedWithPartsComparedAsNumbers()
-        Assert.Equal("1.10.0", CheckAgainst("200 OK", "Other 9.9.9" & vbCrLf & "TmdbTvShowCheck 1.10.0" & vbCrLf, "TmdbTvShowCheck", "1.9.0"))
+        Assert.Equal("1.10.0", CheckAgainst("200 OK", "Other 9.9.9" & vbCrLf & "TmdbTvShowCheck 1.10.0" & vbCrLf, "1.9.0"))
     End Sub
 
     <Theory>
@@ -47,7 +47,7 @@ Public Class UpdateTests
     <InlineData("404 Not Found", "", "1.2.0")>
     <InlineData("200 OK", "not-a-list", "1.2.0")>
     Public Sub NoUpdateGivesEmpty(status As String, list As String, version As String)
-        Assert.Equal("", CheckAgainst(status, list, "TmdbTvShowCheck", version))
+        Assert.Equal("", CheckAgainst(status, list, version))
     End Sub
 
 End Class
