@@ -138,8 +138,9 @@ Public Class clsCommon
         m_ShowId = ShowId
         m_SeasonNumber = SeasonNumber
         m_LastSeason = SeasonNumber + NumSeasons - 1
-        ' Cleared so that completing the first season starts the next one.
-        m_AllSeasonsProcessed = False
+        ' Cleared so that completing the first season starts the next one, unless that first
+        ' season is already the last.
+        m_AllSeasonsProcessed = (m_SeasonNumber = m_LastSeason)
         m_bgw = New BackgroundWorker
         m_bgw.WorkerReportsProgress = True
         m_bgw.RunWorkerAsync(SeasonNumber)
