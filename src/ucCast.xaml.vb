@@ -48,16 +48,16 @@ Public Class ucCast
   Private Sub Checkbox_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
 
     Try
-      ' Only an episode divider whose name matches is acted on, and only the first divider with
-      ' that name, so ticking a single cast member changes just that row through its binding.
-      Dim Name As String = CType(sender, CheckBox).DataContext.Name
+      ' Only the clicked row, when it is an episode divider, is acted on, so ticking a single cast
+      ' member changes just that row through its binding.
+      Dim Clicked As Object = CType(sender, CheckBox).DataContext
 
       Dim EpisodeCast As clsCast = Nothing
       Dim EpisodeCastPos As Integer = -1
 
       For CastPos = 0 To CastList.Count - 1
         Dim Cast As clsCast = CastList(CastPos)
-        If Cast.Name = Name AndAlso Cast.IsEpisodeDivider Then
+        If Cast Is Clicked AndAlso Cast.IsEpisodeDivider Then
           EpisodeCast = Cast
           EpisodeCastPos = CastPos
           Exit For

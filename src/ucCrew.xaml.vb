@@ -39,18 +39,17 @@ Partial Public Class ucCrew
 
     Private Sub Checkbox_Click(sender As Object, e As RoutedEventArgs)
         Try
-            ' DataContext is typed Object, so this is a late-bound call. A member's box finds no
-            ' divider with its name and only causes a refresh.
-            Dim name As String = CStr(DirectCast(sender, CheckBox).DataContext.Name)
+            ' The row behind the clicked box. A member's box finds no divider and only causes a
+            ' refresh.
+            Dim clicked As Object = DirectCast(sender, CheckBox).DataContext
 
             ' Find the episode the changed checkbox is in
             Dim EpisodeDivider As clsCrew = Nothing
             Dim index As Integer = -1
             For i = 0 To clsCommon.CrewList.Count - 1
                 Dim crew = clsCommon.CrewList(i)
-                ' The first divider with this name wins, so two episodes sharing a name resolve to
-                ' the earlier one.
-                If crew.Name = name AndAlso crew.IsEpisodeDivider Then
+                ' The clicked divider itself is found, so two episodes sharing a name stay apart.
+                If crew Is clicked AndAlso crew.IsEpisodeDivider Then
                     EpisodeDivider = crew
                     index = i
                     Exit For
