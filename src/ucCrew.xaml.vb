@@ -63,9 +63,9 @@ Partial Public Class ucCrew
                     ' Stop in next episode
                     If crew.IsEpisodeDivider Then Exit For
                     ' This relies on the two-way binding having already written the clicked box's
-                    ' new state to the divider. Members copy that state rather than being toggled
-                    ' one by one.
-                    crew.IsChecked = EpisodeDivider.IsChecked
+                    ' new state to the divider. Selectable members copy that state rather than
+                    ' being toggled one by one; the others keep theirs, as in CheckUncheckEpisode.
+                    If crew.IsSelectable Then crew.IsChecked = EpisodeDivider.IsChecked
                 Next
             End If
 
