@@ -63,8 +63,8 @@ Public Class ucSearch
             m_BackgroundException = Nothing
             Dim Title As String = e.Argument
 
-            ' empty the list of shows that match the search term /used as a cache
-            m_SearchList.Clear()
+            ' this search's own list of shows that match the search term /used as a cache
+            Dim SearchList As List(Of SearchTv) = m_SearchList
 
             If Title <> String.Empty Then
                 Dim srch As SearchContainer(Of SearchTv)
@@ -79,14 +79,16 @@ Public Class ucSearch
 
                     ' cache all the returned items in the SearchList object
                     For Each sh As SearchTv In srch.Results
-                        m_SearchList.Add(sh)
+                        SearchList.Add(sh)
                     Next
 
                     ' The page number, not a percentage, is reported, so listeners measure it
-                    ' against the TotalPages sent with TaskStarted.
-                    m_bgw.ReportProgress(PageNumber)
+                    ' against the TotalPages sent with TaskStarted. It goes through this search's own
+                    ' worker, which m_bgw may no longer be.
+                    DirectCast(sender, BackgroundWorker).ReportProgress(PageNumber)
 
-                Loop Until PageNumber >= srch.TotalPages
+                    ' A search that a newer one has replaced stops after this page.
+                Loop Until PageNumber >= srch.TotalPages OrElse sender IsNot m_bgw
             End If
         Catch ex As Exception
             ' The error is kept for RunWorkerCompleted on the UI thread, so any pages read before
@@ -169,6 +171,8 @@ Public Class ucSearch
                 Dim srch As SearchContainer(Of SearchTv) = clsCommon.Client.SearchTvShowAsync(TitlePart, 1).Result
                 RaiseEvent TaskStarted(srch.TotalPages)
 
+                ' A new, empty list for this search, so a search still running keeps to its own.
+                m_SearchList = New List(Of SearchTv)
                 ' Assigning the WithEvents field moves the Handles bindings to this new worker.
                 m_bgw = New BackgroundWorker
                 ' ReportProgress throws unless this is set.
