@@ -109,6 +109,8 @@ Public Class ucSeasons
 		Try
 			clsTimer.ResetCounter()
 			m_BackgroundException = Nothing
+			' The list that ShowSeasons made for this worker; m_Seasons may be a newer one later.
+			Dim Seasons As List(Of structSeason) = m_Seasons
 			Dim nShowID As Integer = CInt(e.Argument)
 			clsTimer.Log("Getting TvShows async in ucSeasons")
 			' .Result wraps failures in an AggregateException, which is why the completion handler
@@ -118,8 +120,10 @@ Public Class ucSeasons
 			m_NumberOfSeasons = tShow.NumberOfSeasons
 			' Only seasons 1 through NumberOfSeasons are requested; season 0 is not.
 			For i As Integer = 1 To tShow.NumberOfSeasons
+				' A worker that a newer ShowSeasons has replaced stops here.
+				If sender IsNot m_bgw Then Exit For
 				' Passes the season number, not a percentage, so TaskProgress receives a count.
-				m_bgw.ReportProgress(i)
+				DirectCast(sender, BackgroundWorker).ReportProgress(i)
 				clsTimer.Log("Getting TvSeason")
 				Dim tSeason = clsCommon.Client.GetTvSeasonAsync(nShowID, i).Result()
 				Dim stru As New structSeason
@@ -129,7 +133,7 @@ Public Class ucSeasons
 					stru.text = String.Format("{0} ({1} episodes)", tSeason.Name, tSeason.Episodes.Count)
 				End If
 				stru.tag = tSeason
-				m_Seasons.Add(stru)
+				Seasons.Add(stru)
 
 			Next
 		Catch ex As Exception
