@@ -206,6 +206,10 @@ Public Class clsCommon
             m_BackgroundException = Nothing
             m_LimitExceeded = False
             Dim Season As Integer = CInt(e.Argument)
+            ' The lists of this run. A newer run puts new lists in place, so a run that it replaced
+            ' never adds to them.
+            Dim Casts = CastList
+            Dim Crews = CrewList
 
             clsTimer.Log("Getting TVSeason")
             ' .Result blocks this worker thread. A failed request surfaces wrapped in an
@@ -213,6 +217,8 @@ Public Class clsCommon
             Dim tvs As TMDbLib.Objects.TvShows.TvSeason = Client.GetTvSeasonAsync(m_ShowId, Season).Result
             RaiseEvent TaskStarted(tvs.Episodes.Count)
             For Each episode In tvs.Episodes
+                ' A run that a newer ListCastCrew or ListMultiCastCrew has replaced stops here.
+                If sender IsNot m_bgw Then Exit For
                 WorkCount += 1
                 RaiseEvent TaskProgress(WorkCount)
                 Dim Cast As New clsCast("", "")
@@ -248,8 +254,8 @@ Public Class clsCommon
                 Crew.IsEpisodeDivider = True
                 Crew.IsSelectable = True
 
-                CastList.Add(Cast)
-                CrewList.Add(Crew)
+                Casts.Add(Cast)
+                Crews.Add(Crew)
 
                 clsTimer.Log("Getting CreditsWithGuestStars")
                 Dim Credits As TMDbLib.Objects.TvShows.CreditsWithGuestStars = _
@@ -257,12 +263,12 @@ Public Class clsCommon
                 ' Build the cast list
                 For Each person As TMDbLib.Objects.TvShows.Cast In Credits.Cast
                     Dim cs As New clsCast(person.Name, person.Character)
-                    CastList.Add(cs)
+                    Casts.Add(cs)
                 Next
                 ' Add guest stars to the cast list.
                 For Each Person As TMDbLib.Objects.TvShows.Cast In Credits.GuestStars
                     Dim cs As New clsCast(Person.Name, Person.Character)
-                    CastList.Add(cs)
+                    Casts.Add(cs)
                 Next
                 ' Build the crew list
                 For Each person As TMDbLib.Objects.General.Crew In Credits.Crew
@@ -290,7 +296,7 @@ Public Class clsCommon
                         ' An unmapped job with ShowNonContributable off keeps the first cw, which
                         ' is not selectable, so that row is skipped.
                         If cw.IsSelectable OrElse clsSettings.ShowNonContributable Then
-                            CrewList.Add(cw)
+                            Crews.Add(cw)
                         End If
                     End If
                 Next
