@@ -81,9 +81,9 @@ Public Class winCrewEdit
 
     Private Sub cboSection_SelectionChanged(sender As System.Object, e As System.Windows.Controls.SelectionChangedEventArgs) Handles cboSection.SelectionChanged
         Try
-            ' Passing an empty role means no role matches, so PopulateRole falls back to "Other"
-            ' and marks the member selectable.
-            PopulateRole(cboSection.SelectedValue, "")
+            ' The member's current role is kept where the section lists it. Otherwise PopulateRole
+            ' falls back to "Other" and marks the member selectable.
+            PopulateRole(cboSection.SelectedValue, m_Crew.Job)
             m_Crew.Department = cboSection.SelectedValue
         Catch ex As Exception
             clsError.ShowError(ex)
