@@ -345,10 +345,12 @@ Public Class MainWindow
 
     Private Sub ucSeasons_MultiSeasonSelected(ShowID As Integer, SeasonNumber As Integer, NumSeasons As Integer, ShowName As String) Handles ucSeasons.MultiSeasonSelected
         tcMain.SelectedIndex = 2
-        ' The multi-season view starts no cast or crew fetch, so these tabs stay disabled.
+        ' As for one season: the tabs stay disabled until the cast and crew fetch that
+        ' ShowMultiSeasons starts raises CastCrewReady.
         tabCast.IsEnabled = False
         tabCrew.IsEnabled = False
         ucEpisodes.ShowMultiSeasons(ShowID, SeasonNumber, NumSeasons, ShowName)
+        tabEpisodes.IsEnabled = True
     End Sub
 
     Private Sub mnuTopmost_Click(sender As Object, e As RoutedEventArgs) Handles mnuTopmost.Click
