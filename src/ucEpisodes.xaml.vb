@@ -65,13 +65,14 @@ Public Class ucEpisodes
 
     Private Sub ShowSeason(SeasonNumber As Integer)
         Try
+            ' The list is reset per season, before the request, while m_sb keeps growing, so after
+            ' several seasons the list holds only the last one's episodes, and a failed season
+            ' leaves none of an earlier show's.
+            m_EpisodeList.Clear()
             clsTimer.Log("GetTvSeasonAsync")
             ' Blocks until the season arrives. Failures surface as an AggregateException and are
-            ' shown by the catch below, leaving the list and text unchanged.
+            ' shown by the catch below, leaving the text unchanged.
             Dim Season As TvSeason = clsCommon.Client.GetTvSeasonAsync(m_ShowId, SeasonNumber, TvSeasonMethods.Undefined).Result
-            ' The list is reset per season while m_sb keeps growing, so after several seasons the
-            ' list holds only the last one's episodes.
-            m_EpisodeList.Clear()
             m_sb.AppendLine(String.Format("=== Season {0} ===", SeasonNumber))
             For Each e As TvSeasonEpisode In Season.Episodes
                 m_EpisodeList.Add(e)
