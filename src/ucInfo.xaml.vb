@@ -150,6 +150,7 @@ Public Class ucInfo
       imgPoster.Tag = url
     Else
       imgPoster.Source = Nothing
+      imgPoster.Tag = Nothing
     End If
   End Sub
   ''' <summary>
