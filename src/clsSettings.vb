@@ -125,22 +125,23 @@ Public Class clsSettings
         Try
             ' CreateSubKey opens the key or creates it when absent. On a first run every value
             ' falls back to the default given here.
-            Dim regShow = Registry.CurrentUser.CreateSubKey(cRegKey)
-            DateFormat = CStr(regShow.GetValue(cDateFormat, "d"))
-            ' Booleans are stored as the strings "True" and "False", and CBool parses them
-            ' back.
-            IncludeOverview = CBool(regShow.GetValue(cIncludeOverview, "True"))
-            BoldTitle = CBool(regShow.GetValue(cBoldTitle, "True"))
-            ' Opacities are stored as whole percentages and held as fractions from 0 to 1, so
-            ' a stored 80 becomes 0.8. Option Strict Off lets the Object from GetValue be
-            ' divided directly.
-            OpacitySelected = CSng(regShow.GetValue(cOpacitySelected, 80) / 100)
-            OpacityUnselected = CSng(regShow.GetValue(cOpacityUnselected, 60) / 100)
-            ShowNonContributable = CBool(regShow.GetValue(cShowNonContributable, "False"))
-            LineBreaks = CBool(regShow.GetValue(cLineBreaks, "False"))
-            SingleSeasonFormat = CStr(regShow.GetValue(cSingleSeasonFormat, "Episode {0}."))
-            ' In the multi-season default, {0} is the episode and {1} the season.
-            MultiSeasonFormat = CStr(regShow.GetValue(cMultiSeasonFormat, "Season {1} Episode {0}."))
+            Using regShow = Registry.CurrentUser.CreateSubKey(cRegKey)
+                DateFormat = CStr(regShow.GetValue(cDateFormat, "d"))
+                ' Booleans are stored as the strings "True" and "False", and CBool parses them
+                ' back.
+                IncludeOverview = CBool(regShow.GetValue(cIncludeOverview, "True"))
+                BoldTitle = CBool(regShow.GetValue(cBoldTitle, "True"))
+                ' Opacities are stored as whole percentages and held as fractions from 0 to 1, so
+                ' a stored 80 becomes 0.8. Option Strict Off lets the Object from GetValue be
+                ' divided directly.
+                OpacitySelected = CSng(regShow.GetValue(cOpacitySelected, 80) / 100)
+                OpacityUnselected = CSng(regShow.GetValue(cOpacityUnselected, 60) / 100)
+                ShowNonContributable = CBool(regShow.GetValue(cShowNonContributable, "False"))
+                LineBreaks = CBool(regShow.GetValue(cLineBreaks, "False"))
+                SingleSeasonFormat = CStr(regShow.GetValue(cSingleSeasonFormat, "Episode {0}."))
+                ' In the multi-season default, {0} is the episode and {1} the season.
+                MultiSeasonFormat = CStr(regShow.GetValue(cMultiSeasonFormat, "Season {1} Episode {0}."))
+            End Using
         Catch ex As Exception
             clsError.ShowError(ex)
         End Try
@@ -150,18 +151,19 @@ Public Class clsSettings
         Try
             ' OpenSubKey does not create the key, so this relies on LoadFromRegistry having
             ' run first. Without the key, the call on Nothing fails and the error is shown.
-            Dim regShow = Registry.CurrentUser.OpenSubKey(cRegKey, True)
-            regShow.SetValue(cDateFormat, DateFormat, RegistryValueKind.String)
-            regShow.SetValue(cIncludeOverview, IncludeOverview.ToString, RegistryValueKind.String)
-            regShow.SetValue(cBoldTitle, BoldTitle.ToString, RegistryValueKind.String)
-            ' Fractions go back to whole percentages, the reverse of the load step: 0.8 is
-            ' saved as 80.
-            regShow.SetValue(cOpacitySelected, OpacitySelected * 100, RegistryValueKind.DWord)
-            regShow.SetValue(cOpacityUnselected, OpacityUnselected * 100, RegistryValueKind.DWord)
-            regShow.SetValue(cShowNonContributable, ShowNonContributable.ToString, RegistryValueKind.String)
-            regShow.SetValue(cLineBreaks, LineBreaks.ToString, RegistryValueKind.String)
-            regShow.SetValue(cSingleSeasonFormat, SingleSeasonFormat, RegistryValueKind.String)
-            regShow.SetValue(cMultiSeasonFormat, MultiSeasonFormat, RegistryValueKind.String)
+            Using regShow = Registry.CurrentUser.OpenSubKey(cRegKey, True)
+                regShow.SetValue(cDateFormat, DateFormat, RegistryValueKind.String)
+                regShow.SetValue(cIncludeOverview, IncludeOverview.ToString, RegistryValueKind.String)
+                regShow.SetValue(cBoldTitle, BoldTitle.ToString, RegistryValueKind.String)
+                ' Fractions go back to whole percentages, the reverse of the load step: 0.8 is
+                ' saved as 80.
+                regShow.SetValue(cOpacitySelected, OpacitySelected * 100, RegistryValueKind.DWord)
+                regShow.SetValue(cOpacityUnselected, OpacityUnselected * 100, RegistryValueKind.DWord)
+                regShow.SetValue(cShowNonContributable, ShowNonContributable.ToString, RegistryValueKind.String)
+                regShow.SetValue(cLineBreaks, LineBreaks.ToString, RegistryValueKind.String)
+                regShow.SetValue(cSingleSeasonFormat, SingleSeasonFormat, RegistryValueKind.String)
+                regShow.SetValue(cMultiSeasonFormat, MultiSeasonFormat, RegistryValueKind.String)
+            End Using
         Catch ex As Exception
             clsError.ShowError(ex)
         End Try
