@@ -52,28 +52,31 @@ Public Class clsUpdate
             ' The dictionary is rebuilt on every call, so it reflects the list as currently
             ' published.
             dict = New Dictionary(Of String, String)
-            Dim client As New WebClient
-            Dim dataStream As Stream
-            Try
-                client.Headers.Add("User-Agent: Other")
-                ' A failed download returns False quietly, with no error shown.
-                dataStream = client.OpenRead(VersionFile)
-            Catch ex As Exception
-                Return False
-            End Try
-            Dim reader As New StreamReader(dataStream)
+            Using client As New WebClient
+                Dim dataStream As Stream
+                Try
+                    client.Headers.Add("User-Agent: Other")
+                    ' A failed download returns False quietly, with no error shown.
+                    dataStream = client.OpenRead(VersionFile)
+                Catch ex As Exception
+                    Return False
+                End Try
+                ' Closing the reader closes the response stream too.
+                Using reader As New StreamReader(dataStream)
 
-            ' Each line is "Name Version". Lines with any other number of parts are skipped,
-            ' and one good line is enough for success.
-            While reader.Peek >= 0
-                Dim items As String() = reader.ReadLine.Split()
-                If items.Count = 2 Then
-                    ' A duplicate name throws here. The error is shown and the entries read so
-                    ' far remain.
-                    dict.Add(items(0), items(1))
-                    Success = True
-                End If
-            End While
+                    ' Each line is "Name Version". Lines with any other number of parts are
+                    ' skipped, and one good line is enough for success.
+                    While reader.Peek >= 0
+                        Dim items As String() = reader.ReadLine.Split()
+                        If items.Count = 2 Then
+                            ' A duplicate name throws here. The error is shown and the entries
+                            ' read so far remain.
+                            dict.Add(items(0), items(1))
+                            Success = True
+                        End If
+                    End While
+                End Using
+            End Using
         Catch ex As Exception
             clsError.ShowError(ex)
         End Try
