@@ -61,7 +61,7 @@ Public Class clsTimer
             ' check how long between the current time and 39 requests ago
             Dim OldInfo = m_LogList.Item(m_LogList.Count - 39)
             Dim Diff As TimeSpan = Now - OldInfo.time
-            If Diff.TotalMilliseconds < 10300 Then
+            If Diff.TotalMilliseconds < 10000 + SafetyGap Then
                 Dim Pause As Int64 = SafetyGap + (10000 - Diff.TotalMilliseconds)
 
                 If Pause >= 0 Then
