@@ -42,7 +42,6 @@ Public Class clsUpdate
         Dim Version As Version = My.Application.Info.Version
         ' Revision is dropped so the string matches the three-part numbers in the list.
         Dim CurrentVersion As String = String.Format("{0}.{1}.{2}", Version.Major, Version.Minor, Version.Build)
-        Version = Nothing
         Return CheckUpdate(My.Application.Info.ProductName, CurrentVersion)
     End Function
 
@@ -86,8 +85,8 @@ Public Class clsUpdate
     Private Shared Function NewExists(ProgName As String, CurrentVersion As String) As Boolean
         Try
             ' Parts are compared as numbers, so 1.10.0 counts as newer than 1.9.0.
-            Dim currentContent As String() = CurrentVersion.Split(CChar("."))
-            Dim newContent As String() = dict(ProgName).Split(CChar("."))
+            Dim currentContent As String() = CurrentVersion.Split("."c)
+            Dim newContent As String() = dict(ProgName).Split("."c)
             If CInt(currentContent(0)) > CInt(newContent(0)) Then Return False
             If CInt(currentContent(0)) < CInt(newContent(0)) Then Return True
             If CInt(currentContent(1)) > CInt(newContent(1)) Then Return False
