@@ -209,7 +209,6 @@ Partial Public Class ucCrew
                             String.Format("CreditedAs=""{0}"" />", Escape(crew.CreditedAs))
                     sbOutput.AppendLine(line)
                 End If
-                crew = Nothing
             Next
             sbOutput.AppendLine("</Credits>")
             sbOutput.AppendLine("</CrewInformation>")
@@ -261,7 +260,7 @@ Partial Public Class ucCrew
     Private Sub lstCrew_MouseDoubleClick(sender As Object, e As MouseButtonEventArgs) Handles lstCrew.MouseDoubleClick
         Try
             If lstCrew.SelectedIndex > -1 Then
-                Dim SelectedItem = DirectCast(clsCommon.CrewList(lstCrew.SelectedIndex), clsCrew)
+                Dim SelectedItem = clsCommon.CrewList(lstCrew.SelectedIndex)
                 Dim edit As New winCrewEdit(GetEpisodeName)
                 edit.Populate(SelectedItem, New clsCrewJob(SelectedItem.Department, SelectedItem.Job))
                 If edit.ShowDialog Then
