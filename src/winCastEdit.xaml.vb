@@ -25,8 +25,8 @@ Public Class winCastEdit
                 ' Pipe-joined parts are what Populate splits back into the three name boxes, so a
                 ' pipe typed into a name shifts the fields.
                 Dim ParsedName As String = String.Format("{0}|{1}|{2}", txtFirstName.Text, txtMiddleName.Text, txtLastName.Text)
-                Dim m_CastMember As New clsCast(SingleName, txtRole.Text)
-                With m_CastMember
+                Dim Member As New clsCast(SingleName, txtRole.Text)
+                With Member
                     .BirthYear = txtBirthYear.Text
                     .CreditedAs = txtCreditedAs.Text
                     .ParsedName = ParsedName
@@ -41,7 +41,7 @@ Public Class winCastEdit
                     End If
                 End With
 
-                Return m_CastMember
+                Return Member
             Catch ex As Exception
                 clsError.ShowError(ex)
                 Return Nothing
@@ -72,7 +72,7 @@ Public Class winCastEdit
                 MessageBox.Show("At least first name must be entered.", "TmdbTvShowCheck")
             End If
         Catch ex As Exception
-            ClsError.ShowError(ex)
+            clsError.ShowError(ex)
         End Try
     End Function
 
