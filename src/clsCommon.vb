@@ -316,8 +316,8 @@ Public Class clsCommon
             ' exception. A FormatException is stored directly, so it is matched as is.
             If TypeName(m_BackgroundException.GetBaseException) = "RequestLimitExceededException" Then
                 clsTimer.DoDebug()
-                Dim xeL As New winExceedLimit
-                xeL.ShowDialog()
+                Dim dlg As New winExceedLimit
+                dlg.ShowDialog()
                 ' Returning here raises no CastCrewReady and fetches no further seasons.
                 Return
             ElseIf TypeName(m_BackgroundException) = "FormatException" Then

@@ -147,8 +147,8 @@ Public Class ucSeasons
 			If m_BackgroundException IsNot Nothing Then
 				If TypeName(m_BackgroundException.GetBaseException) = "RequestLimitExceededException" Then
 					clsTimer.DoDebug()
-					Dim winExceedLimit As New winExceedLimit
-					winExceedLimit.ShowDialog()
+					Dim dlg As New winExceedLimit
+					dlg.ShowDialog()
 				Else
 					clsError.ShowError(m_BackgroundException)
 				End If
