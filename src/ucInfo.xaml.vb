@@ -9,27 +9,27 @@ Public Class ucInfo
 
   Private Sub GetAlternativeTitles(Show As TvShow)
     Try
-      Dim AlternativTitles = Show.AlternativeTitles.Results
+      Dim AlternativeTitles = Show.AlternativeTitles.Results
 
       ' The list is cleared before the check, so an empty result never leaves the previous series'
       ' titles behind.
-      lbAlternativTitles.Items.Clear()
+      lbAlternativeTitles.Items.Clear()
 
-      If AlternativTitles IsNot Nothing AndAlso AlternativTitles.Count > 0 Then
-        lbAlternativTitles.Visibility = Visibility.Visible
+      If AlternativeTitles IsNot Nothing AndAlso AlternativeTitles.Count > 0 Then
+        lbAlternativeTitles.Visibility = Visibility.Visible
 
         Dim header As New TextBlock
         header.Text = "Alternative titles:"
         header.FontWeight = FontWeights.Bold
         ' The header is the first list item, so it shows and hides together with the entries.
-        lbAlternativTitles.Items.Add(header)
+        lbAlternativeTitles.Items.Add(header)
 
-        For Each title In AlternativTitles
+        For Each title In AlternativeTitles
           Dim countryName As String = clsCommon.Countries(title.Iso_3166_1)
-          lbAlternativTitles.Items.Add($"{title.Title} ({countryName})")
+          lbAlternativeTitles.Items.Add($"{title.Title} ({countryName})")
         Next
       Else
-        lbAlternativTitles.Visibility = Visibility.Collapsed
+        lbAlternativeTitles.Visibility = Visibility.Collapsed
       End If
 
 
@@ -44,13 +44,13 @@ Public Class ucInfo
       Companies = Show.ProductionCompanies
 
       If Companies IsNot Nothing AndAlso Companies.Count > 0 Then
-        Dim companieList As New StringBuilder
+        Dim companyList As New StringBuilder
 
-        For Each showComapny In Companies
+        For Each company In Companies
           ' One company per line.
-          companieList.AppendLine(showComapny.Name)
+          companyList.AppendLine(company.Name)
         Next
-        txbCompanies.Text = companieList.ToString
+        txbCompanies.Text = companyList.ToString
         txbCompaniesHeader.Visibility = Visibility.Visible
         txbCompanies.Visibility = Visibility.Visible
       Else
@@ -74,8 +74,8 @@ Public Class ucInfo
         header.FontWeight = FontWeights.Bold
         lbCreatedBy.Items.Add(header)
 
-        For Each createBy In CreatedBy
-          lbCreatedBy.Items.Add(createBy.Name)
+        For Each creator In CreatedBy
+          lbCreatedBy.Items.Add(creator.Name)
         Next
       Else
         lbCreatedBy.Visibility = Visibility.Collapsed
