@@ -14,7 +14,7 @@ Class winSettings
             chkOverview.IsChecked = clsSettings.IncludeOverview
             sldSelected.Value = clsSettings.OpacitySelected
             sldUnselected.Value = clsSettings.OpacityUnselected
-            chkNonContributalble.IsChecked = clsSettings.ShowNonContributable
+            chkNonContributable.IsChecked = clsSettings.ShowNonContributable
             chkLineBreaks.IsChecked = clsSettings.LineBreaks
             txtSingleFormat.Text = clsSettings.SingleSeasonFormat
             txtMultiFormat.Text = clsSettings.MultiSeasonFormat
@@ -42,7 +42,7 @@ Class winSettings
             ' Single.
             clsSettings.OpacitySelected = CSng(sldSelected.Value)
             clsSettings.OpacityUnselected = CSng(sldUnselected.Value)
-            clsSettings.ShowNonContributable = chkNonContributalble.IsChecked.Value
+            clsSettings.ShowNonContributable = chkNonContributable.IsChecked.Value
             clsSettings.LineBreaks = chkLineBreaks.IsChecked.Value
             clsSettings.SingleSeasonFormat = txtSingleFormat.Text
             clsSettings.MultiSeasonFormat = txtMultiFormat.Text
